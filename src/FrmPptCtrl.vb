@@ -86,7 +86,7 @@ Public Class FrmPptCtrl
             .Font = New Font("Segoe UI", 10)
         }
         rbModePpt = New RadioButton() With {
-            .Text = ModLanguage.T(""),
+            .Text = ModLanguage.T("rbModePpt"),
             .Left = 12, .Top = 478 + TOP_ADJ, .Width = 376, .Height = 22,
             .ForeColor = ModTheme.TextColor,
             .Font = New Font("Segoe UI", 9)
@@ -279,7 +279,7 @@ Public Class FrmPptCtrl
         btnNext.Text = ModLanguage.T("cmdNext")
         btnPrev.Text = ModLanguage.T("cmdPrev")
         chkSound.Text = ModLanguage.T("chkSound")
-        rbModePpt.Text = ModLanguage.T("")
+        rbModePpt.Text = ModLanguage.T("rbModePpt")
         rbModeApp.Text = ModLanguage.T("rbModeApp")
         chkLoop.Text = ModLanguage.T("chkLoop")
         lblAdvanceTime.Text = ModLanguage.T("lblAdvanceTime")
@@ -570,6 +570,7 @@ Public Class FrmPptCtrl
 
                 currentSlideNumber = 1
                 SetCurrentSlide(1)
+                ExportCurrentSlidePreview()
                 _autoAdvanceLast = DateTime.Now
                 ReadNotesAndStatus()
                 MarkHiddenSlideButtons()
@@ -814,6 +815,11 @@ Public Class FrmPptCtrl
         currentSlideNumber = slideNumber
         SetCurrentSlide(currentSlideNumber)
         ActivateSlideShowWindow()
+    End Sub
+
+    Private Sub ActivateSlideShowWindow()
+        If pptPres Is Nothing Then Return
+        Try : pptPres.SlideShowWindow.Activate() : Catch : End Try
     End Sub
 
     Private Function HasSlideShowView() As Boolean

@@ -96,6 +96,8 @@ Public Module ModConfig
         ini.Write("ms", "lblFilePrefix", "Nama Fail:")
         ini.Write("ms", "lblSlideOf", "Slide:")
         ini.Write("ms", "lblTotalSlides", "Jumlah Slide:")
+        ini.Write("ms", "lblSlideIndex", "Slide {0}")
+        ini.Write("ms", "lblStatusPrefix", "[{0}] ")
 
         ' Setting tab
         ini.Write("ms", "chkSound", "Bunyi AKTIF / BIMBINGAN")
@@ -105,6 +107,7 @@ Public Module ModConfig
         ini.Write("ms", "lblAdvanceTime", "Masa per slaid (saat):")
         ini.Write("ms", "lblSound", "Bunyi Notifikasi:")
         ini.Write("ms", "cmdTestSound", "Test")
+        ini.Write("ms", "lblSettingSlide", "Tetapan Slide :")
 
         ' Monitor menu
         ini.Write("ms", "bannerTitle", "MENU MONITOR")
@@ -164,6 +167,7 @@ Public Module ModConfig
         ini.Write("ms", "lblRemoteToken", "Kod PIN (pilihan)")
         ini.Write("ms", "cmdRemoteStart", "Mula")
         ini.Write("ms", "cmdRemoteStop", "Berhenti")
+        ini.Write("ms", "cmdTutup", "Tutup")
         ini.Write("ms", "lblRemoteUrl", "Alamat Sambungan:")
         ini.Write("ms", "lblRemoteStatus", "Status Pelayan:")
         ini.Write("ms", "lblRemoteClients", "Peranti Bersambung:")
@@ -212,6 +216,8 @@ Public Module ModConfig
         ini.Write("en", "lblFilePrefix", "File Name:")
         ini.Write("en", "lblSlideOf", "Slide:")
         ini.Write("en", "lblTotalSlides", "Total Slides:")
+        ini.Write("en", "lblSlideIndex", "Slide {0}")
+        ini.Write("en", "lblStatusPrefix", "[{0}] ")
 
         ' Setting tab
         ini.Write("en", "chkSound", "Sound ON / MUTE ")
@@ -221,6 +227,7 @@ Public Module ModConfig
         ini.Write("en", "lblAdvanceTime", "Time per slide (sec):")
         ini.Write("en", "lblSound", "Notification Sound:")
         ini.Write("en", "cmdTestSound", "Test")
+        ini.Write("en", "lblSettingSlide", "Slide Setting :")
 
         ' Monitor menu
         ini.Write("en", "bannerTitle", "MONITOR MENU")
@@ -280,6 +287,7 @@ Public Module ModConfig
         ini.Write("en", "lblRemoteToken", "PIN Code (optional)")
         ini.Write("en", "cmdRemoteStart", "Start")
         ini.Write("en", "cmdRemoteStop", "Stop")
+        ini.Write("en", "cmdTutup", "Close")
         ini.Write("en", "lblRemoteUrl", "Connection Address:")
         ini.Write("en", "lblRemoteStatus", "Server Status:")
         ini.Write("en", "lblRemoteClients", "Connected Devices:")
