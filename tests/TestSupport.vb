@@ -26,7 +26,7 @@ Public Class Dialogs
                 Messages.Add(CStr(textField.GetValue(f)))
                 f.DialogResult = If(_replies.Count > 0, _replies.Dequeue(), DialogResult.OK)
             ElseIf f.GetType().Name = "DialogForm" Then
-                f.Controls.OfType(Of ComboBox)().First().Text = FileToOpen
+                f.Controls.OfType(Of ComboBox)().First(Function(c) c.GetType() Is GetType(ComboBox) AndAlso c.DropDownStyle = ComboBoxStyle.DropDown).Text = FileToOpen
                 f.Controls.OfType(Of Button)().First(Function(b) b.Text = "Open").PerformClick()
             ElseIf OnDialog IsNot Nothing Then
                 OnDialog.Invoke(f)
@@ -68,6 +68,9 @@ Public Module TestSupport
 
     ''' <summary>A private field of one of the program's forms.</summary>
     Public Function Field(Of T)(owner As Object, name As String) As T
-        Return CType(owner.GetType().GetField(name, BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(owner), T)
+        ' A WithEvents field is compiled as a property over a field named with a leading underscore.
+        Dim flags As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Instance
+        Dim f As FieldInfo = If(owner.GetType().GetField(name, flags), owner.GetType().GetField("_" & name, flags))
+        Return CType(f.GetValue(owner), T)
     End Function
 End Module
