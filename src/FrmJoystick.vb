@@ -138,6 +138,11 @@ Public Class FrmJoystick
         Next
     End Sub
 
+    Protected Overrides Sub OnFormClosed(e As FormClosedEventArgs)
+        timerPoll.Stop()
+        MyBase.OnFormClosed(e)
+    End Sub
+
     ' ---- Test All ----------------------------------------------------------
 
     Private Sub btnTestAll_Click(sender As Object, e As EventArgs) Handles btnTestAll.Click

@@ -1259,6 +1259,8 @@ Public Class FrmPptCtrl
 
     Protected Overrides Sub OnFormClosed(e As FormClosedEventArgs)
         RemoveHandler ModRemoteServer.CommandReceived, AddressOf RemoteCommandReceived
+        timerClock.Stop()
+        timerJoystick.Stop()
         MyBase.OnFormClosed(e)
     End Sub
 End Class

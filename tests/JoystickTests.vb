@@ -1,0 +1,43 @@
+Public Class JoystickTests
+    <Fact>
+    Public Sub TheTesterShowsTheAxesLogsEachPressOnceAndToggesItsBoxes()
+        Dim state As String = Path.Combine(ModUtilities.AppPath, "joystick.txt")
+        File.WriteAllText(state, "0 0 0")
+        Environment.SetEnvironmentVariable("WINMM_JOYSTICK", state)
+        Try
+            Using tester As New FrmJoystick(), d As New Dialogs()
+                tester.Show()
+                Dim log As ListBox = Field(Of ListBox)(tester, "lstLog")
+                Dim boxes As CheckBox() = {Field(Of CheckBox)(tester, "chk1"), Field(Of CheckBox)(tester, "chk2"), Field(Of CheckBox)(tester, "chk3")}
+                Dim press = Sub(line As String)
+                                File.WriteAllText(state, line)
+                                Pump(500)
+                            End Sub
+                press("0 0 4")
+                Assert.Empty(log.Items)
+                press("5 7 4")
+                press("5 7 4")
+                Assert.Equal("X: 5   Y: 7", Field(Of Label)(tester, "lblXY").Text)
+                Assert.Equal("Status Kawalan: Disambung", Field(Of Label)(tester, "lblStatus").Text)
+                Assert.Equal(1, log.Items.Count)
+                Assert.StartsWith("Butang 3 ditekan", CStr(log.Items(0)))
+                Assert.Equal({True, False, False}, boxes.Select(Function(b) b.Checked))
+                press("5 7 0")
+                press("5 7 24")
+                Assert.Equal({True, True, True}, boxes.Select(Function(b) b.Checked))
+                press("5 7 1")
+                Assert.Equal("Button 1", d.Messages.Single())
+                press("5 7 4")
+                Assert.False(boxes(0).Checked)
+                Click(tester, "btnTestAll")
+                Assert.Equal({True, True, True}, boxes.Select(Function(b) b.Checked))
+                Assert.StartsWith("Mod Uji Semua Butang", CStr(log.Items(log.Items.Count - 1)))
+                press("0 0 0")
+                Assert.Equal("Status Kawalan: Tidak Disambung", Field(Of Label)(tester, "lblStatus").Text)
+                tester.Close()
+            End Using
+        Finally
+            Environment.SetEnvironmentVariable("WINMM_JOYSTICK", Nothing)
+        End Try
+    End Sub
+End Class
