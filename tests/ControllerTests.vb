@@ -17,6 +17,10 @@ Public Class ControllerTests
         End Get
     End Property
 
+    Private Shared Function Thumbnails() As String()
+        Return Directory.GetFiles(Path.Combine(ModUtilities.AppPath, "Thumbnails"), "*.jpg")
+    End Function
+
     <Fact>
     Public Sub OpenListsTheSlidesWithTheirStatusNotesAndPreview()
         ctrl = Deck.Opened()
@@ -37,6 +41,8 @@ Public Class ControllerTests
 
     <Fact>
     Public Sub WithoutPowerPointTheShellOpensTheFileAndAMessageSaysSo()
+        Dim log As String = Path.Combine(ModUtilities.AppPath, "app_log.txt")
+        File.Delete(log)
         ctrl = Deck.NewController()
         Dim standIn As String = Path.Combine(ModUtilities.AppPath, "PowerPoint.StandIn.dll")
         File.Move(standIn, standIn & ".off")
@@ -48,7 +54,7 @@ Public Class ControllerTests
         Finally
             File.Move(standIn & ".off", standIn)
         End Try
-        Assert.Contains("OpenDocument", File.ReadAllText(Path.Combine(ModUtilities.AppPath, "app_log.txt")))
+        Assert.Contains("OpenDocument", File.ReadAllText(log))
         Assert.Equal(ModLanguage.T("lblStatusEmpty"), Status(ctrl))
     End Sub
 
@@ -71,7 +77,7 @@ Public Class ControllerTests
         Assert.Equal(ModLanguage.T("lblStatusEmpty"), Status(ctrl))
         Assert.Empty(SlideButtons.Where(Function(b) b.Visible))
         Assert.Equal("", Field(Of TextBox)(ctrl, "txtSlideNotes").Text)
-        Assert.Empty(Directory.GetFiles(Path.Combine(ModUtilities.AppPath, "Thumbnails"), "*.jpg"))
+        Assert.Empty(Thumbnails())
         Using d As New Dialogs()
             Field(Of Button)(ctrl, "btnNext").Enabled = True
             Click(ctrl, "btnNext")
@@ -83,11 +89,11 @@ Public Class ControllerTests
     Public Sub EscapeClosesTheControllerAndDeletesTheThumbnails()
         ctrl = Deck.Opened()
         Click(ctrl, "btnNext")
-        Assert.NotEmpty(Directory.GetFiles(Path.Combine(ModUtilities.AppPath, "Thumbnails"), "*.jpg"))
+        Assert.NotEmpty(Thumbnails())
         ctrl.GetType().GetMethod("OnKeyDown", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).
             Invoke(ctrl, {New KeyEventArgs(Keys.Escape)})
         Assert.True(ctrl.IsDisposed)
-        Assert.Empty(Directory.GetFiles(Path.Combine(ModUtilities.AppPath, "Thumbnails"), "*.jpg"))
+        Assert.Empty(Thumbnails())
     End Sub
 
     <Fact>
@@ -154,14 +160,10 @@ Public Class ControllerTests
 
     <Fact>
     Public Sub JoystickButtonsActOncePerPress()
-        Dim state As String = Path.Combine(ModUtilities.AppPath, "joystick.txt")
-        Environment.SetEnvironmentVariable("WINMM_JOYSTICK", state)
+        Environment.SetEnvironmentVariable("WINMM_JOYSTICK", JoystickFile)
         Try
             ctrl = Deck.Opened()
-            Dim press = Sub(buttons As Integer)
-                            File.WriteAllText(state, "100 100 " & buttons)
-                            Pump(500)
-                        End Sub
+            Dim press = Sub(buttons As Integer) Joystick("100 100 " & buttons)
             press(1)
             press(1)
             Assert.EndsWith("2 - 4", Status(ctrl))
@@ -174,8 +176,7 @@ Public Class ControllerTests
             Assert.False(Field(Of CheckBox)(ctrl, "chkSound").Checked)
             press(8)
             Assert.True(Field(Of CheckBox)(ctrl, "chkLoop").Checked)
-            File.WriteAllText(state, "0 0 1")
-            Pump(500)
+            Joystick("0 0 1")
             Assert.EndsWith("2 - 4", Status(ctrl))
         Finally
             Environment.SetEnvironmentVariable("WINMM_JOYSTICK", Nothing)

@@ -66,6 +66,15 @@ Public Module TestSupport
         ModLanguage.SaveLanguageSetting("ms")
     End Sub
 
+    ''' <summary>The winmm stand-in's joystick file, named by WINMM_JOYSTICK: "x y buttons".</summary>
+    Public ReadOnly JoystickFile As String = Path.Combine(ModUtilities.AppPath, "joystick.txt")
+
+    ''' <summary>Sets the joystick's state and lets the 200 ms polls see it.</summary>
+    Public Sub Joystick(state As String)
+        File.WriteAllText(JoystickFile, state)
+        Pump(500)
+    End Sub
+
     ''' <summary>A private field of one of the program's forms.</summary>
     Public Function Field(Of T)(owner As Object, name As String) As T
         ' A WithEvents field is compiled as a property over a field named with a leading underscore.
