@@ -41,4 +41,9 @@ Public Class VerticalLabel
         g.Restore(state)
     End Sub
 
+    Protected Overrides Sub OnTextChanged(e As EventArgs)
+        MyBase.OnTextChanged(e)
+        Invalidate()
+    End Sub
+
 End Class

@@ -100,13 +100,13 @@ Public Class ControllerTests
     Public Sub SettingsAreSavedAndComeBackInTheNextController()
         Dim sounds As String = Path.Combine(ModUtilities.AppPath, "sounds")
         File.WriteAllBytes(Path.Combine(sounds, "a.wav"), {0})
-        File.WriteAllBytes(Path.Combine(sounds, "b.wav"), {0})
         ctrl = Deck.NewController()
+        Dim sound As ComboBox = Field(Of ComboBox)(ctrl, "cmbSoundFile")
+        Assert.Contains("notifications.wav", sound.Items.Cast(Of String)())
         Field(Of CheckBox)(ctrl, "chkSound").Checked = False
         Field(Of RadioButton)(ctrl, "rbModeApp").Checked = True
         Field(Of CheckBox)(ctrl, "chkLoop").Checked = True
         Field(Of NumericUpDown)(ctrl, "numAdvanceTime").Value = 7
-        Dim sound As ComboBox = Field(Of ComboBox)(ctrl, "cmbSoundFile")
         sound.SelectedIndex = 1 - sound.SelectedIndex
         Dim chosen As String = CStr(sound.SelectedItem)
         Click(ctrl, "btnTestSound")

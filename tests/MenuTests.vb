@@ -56,15 +56,34 @@ Public Class MenuTests
         Assert.NotSame(ctrl, ModMonitor.ControllerForm)
     End Sub
 
+    ''' <summary>What the screen shows where the control stands.</summary>
+    Private Shared Function OnScreen(c As Control) As Byte()
+        Using shot As New Bitmap(c.Width, c.Height)
+            Using g As Graphics = Graphics.FromImage(shot)
+                g.CopyFromScreen(c.PointToScreen(Point.Empty), Point.Empty, c.Size)
+            End Using
+            Using bytes As New MemoryStream()
+                shot.Save(bytes, Imaging.ImageFormat.Bmp)
+                Return bytes.ToArray()
+            End Using
+        End Using
+    End Function
+
     <Fact>
     Public Sub TheLanguageBoxRelabelsTheMenuAndTheControllerAndIsSaved()
         menu.Show()
         DisplayButtons()(0).PerformClick()
+        Dim banner As Control = Field(Of Control)(menu, "banner")
+        menu.BringToFront()
+        Pump(300)
+        Dim before As Byte() = OnScreen(banner)
         Field(Of ComboBox)(menu, "cmbLanguage").SelectedIndex = 1
+        Pump(300)
+        Assert.NotEqual(before, OnScreen(banner))
         Assert.Equal("en", New IniFile(ModConfig.LangFile()).Read("Settings", "lang", ""))
         Assert.Equal("Exit", Field(Of Button)(menu, "btnExit").Text)
         Assert.Equal("Display 1", DisplayButtons()(0).Text)
-        Assert.Equal("MONITOR MENU", Field(Of Control)(menu, "banner").Text)
+        Assert.Equal("MONITOR MENU", banner.Text)
         Assert.Equal("Open PowerPoint", Field(Of Button)(ModMonitor.ControllerForm, "btnOpen").Text)
         Assert.Equal("Follow PowerPoint timing (per-slide)", Field(Of RadioButton)(ModMonitor.ControllerForm, "rbModePpt").Text)
     End Sub
