@@ -74,6 +74,7 @@ Public Class MenuTests
         menu.Show()
         DisplayButtons()(0).PerformClick()
         Dim banner As Control = Field(Of Control)(menu, "banner")
+        ' Without a window manager, TopMost does not keep the menu above the maximized controller.
         menu.BringToFront()
         Pump(300)
         Dim before As Byte() = OnScreen(banner)
