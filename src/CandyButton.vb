@@ -25,8 +25,8 @@ Public Class CandyButton
     Public Property VerticalLayout As Boolean = False
 
     Public Sub New()
-        ' UserPaint with AllPaintingInWmPaint routes all drawing through OnPaint. Double buffering
-        ' avoids flicker on hover and press repaints.
+        ' UserPaint with AllPaintingInWmPaint routes all drawing through OnPaintBackground and OnPaint.
+        ' Double buffering avoids flicker on hover and press repaints.
         SetStyle(ControlStyles.AllPaintingInWmPaint Or
                  ControlStyles.ResizeRedraw Or
                  ControlStyles.UserPaint Or
@@ -145,10 +145,11 @@ Public Class CandyButton
     End Sub
 
     ''' <summary>
-    ''' Skipping the background pass leaves OnPaint responsible for every visible pixel of the face.
+    ''' The base pass paints what stands behind the transparent back colour, so the corners outside
+    ''' the rounded path show the parent.
     ''' </summary>
     Protected Overrides Sub OnPaintBackground(pe As PaintEventArgs)
-        ' No-op: background handled in OnPaint
+        MyBase.OnPaintBackground(pe)
     End Sub
 
     ''' <summary>

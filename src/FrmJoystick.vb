@@ -118,6 +118,8 @@ Public Class FrmJoystick
             ' Only the up-to-down edge acts, so a held button logs once rather than every 200 ms.
             If isDown AndAlso Not lastButtonState(i) Then
                 Dim btnNum As Integer = i + 1
+                ' Stored before the boxes below, whose modal loop keeps this timer ticking.
+                lastButtonState(i) = True
                 lstLog.Items.Add("Butang " & btnNum & " ditekan pada " & DateTime.Now.ToLongTimeString())
 
                 ' Light indicator checkboxes per known button slot

@@ -742,6 +742,7 @@ Public Class FrmPptCtrl
         End If
 
         If GetCurrentSlideIndex() >= GetLastVisibleSlideIndex() Then
+            If chkLoop.Checked Then GotoSlide(1) : ExportCurrentSlidePreview()
             UpdateNavButtons()
             Return
         End If

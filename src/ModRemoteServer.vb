@@ -59,9 +59,8 @@ Public Module ModRemoteServer
         ' Only the exact value "1" enables the server.
         enable = ini.Read("Remote", "Enable", "0") = "1"
         Dim p As Integer = 8181
-        ' On a failed parse TryParse sets p to 0, not 8181, and port 0 makes the listener take any
-        ' free port.
-        Integer.TryParse(ini.Read("Remote", "Port", "8181"), p)
+        ' A value that is not a number keeps the default port.
+        If Not Integer.TryParse(ini.Read("Remote", "Port", "8181"), p) Then p = 8181
         port = p
         token = ini.Read("Remote", "Token", "")
     End Sub
@@ -111,9 +110,8 @@ Public Module ModRemoteServer
     Public Function GenerateQr(ByVal port As Integer, ByVal token As String) As Image
         Dim png As Byte() = BuildQrPng(BuildUrl(port, token))
         If png Is Nothing Then Return Nothing
-        Using ms As New MemoryStream(png)
-            Return New Bitmap(ms)
-        End Using
+        ' The bitmap reads from its stream for as long as it lives, so the stream stays open.
+        Return New Bitmap(New MemoryStream(png))
     End Function
 
     Private Function BuildQrPng(ByVal content As String) As Byte()

@@ -1,6 +1,6 @@
 Public Class JoystickTests
     <Fact>
-    Public Sub TheTesterShowsTheAxesLogsEachPressOnceAndToggesItsBoxes()
+    Public Sub TheTesterShowsTheAxesLogsEachPressOnceAndToggesItsBoxesUntilClosed()
         File.WriteAllText(JoystickFile, "0 0 0")
         Environment.SetEnvironmentVariable("WINMM_JOYSTICK", JoystickFile)
         Try
@@ -30,6 +30,8 @@ Public Class JoystickTests
                 Joystick("0 0 0")
                 Assert.Equal("Status Kawalan: Tidak Disambung", Field(Of Label)(tester, "lblStatus").Text)
                 tester.Close()
+                Joystick("5 7 1")
+                Assert.Equal("Button 1", d.Messages.Single())
             End Using
         Finally
             Environment.SetEnvironmentVariable("WINMM_JOYSTICK", Nothing)
