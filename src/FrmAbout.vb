@@ -8,10 +8,6 @@ Public Class FrmAbout
 
     ' Contact constants — not language-dependent
     Private Const INFO_WEBSITE As String = "https://www.presenter-vendor.example/"
-    ''' <summary>
-    ''' The typewriter text and the e-mail link write these contact values out literally, so a
-    ''' change here must be repeated there.
-    ''' </summary>
     Private Const INFO_EMAIL As String = "support@presenter-vendor.example"
     Private Const INFO_PHONE As String = "+000-0000000"
     Private Const INFO_NAME As String = "Sample Developer"
@@ -142,10 +138,10 @@ Public Class FrmAbout
         ' Shows the current year at the moment the dialog loads, not a fixed date.
         lblVersion.Text = ModLanguage.T("aboutVersion") & ": " & ModUpdate.CurrentVersion() & "  |  " & ModLanguage.T("aboutUpdated") & ": " & DateTime.Now.Year
         ' Typewriter text built from language string with live contact substitutions
-        animText = ModLanguage.T("aboutProgrammer") & ": Sample Developer" & vbCrLf &
-                   ModLanguage.T("aboutWebsite") & ": https://www.presenter-vendor.example/" & vbCrLf &
-                   ModLanguage.T("aboutEmail") & ": support@presenter-vendor.example" & vbCrLf &
-                   ModLanguage.T("aboutPhone") & ": +000-0000000"
+        animText = ModLanguage.T("aboutProgrammer") & ": " & INFO_NAME & vbCrLf &
+                   ModLanguage.T("aboutWebsite") & ": " & INFO_WEBSITE & vbCrLf &
+                   ModLanguage.T("aboutEmail") & ": " & INFO_EMAIL & vbCrLf &
+                   ModLanguage.T("aboutPhone") & ": " & INFO_PHONE
         ' Reset so typing starts from the first character of the new animText, with an empty
         ' label.
         charIndex = 0
@@ -182,9 +178,8 @@ Public Class FrmAbout
     End Sub
 
     Private Sub BtnEmail_Click(sender As Object, e As EventArgs)
-        ' The mailto: scheme marks this as a mail address. The address is written out here rather
-        ' than taken from INFO_EMAIL.
-        ModUtilities.OpenUrl("mailto:support@presenter-vendor.example")
+        ' The mailto: scheme marks this as a mail address.
+        ModUtilities.OpenUrl("mailto:" & INFO_EMAIL)
     End Sub
 
     Private Sub BtnOK_Click(sender As Object, e As EventArgs)

@@ -359,7 +359,7 @@ Public Class FrmMainMenu
         ' CheckForUpdate returns.
         Me.Cursor = Cursors.WaitCursor
         Dim info As New UpdateInfo
-        ModUpdate.CheckForUpdate("https://updates.example/VBNET/PENDRIVE/latest-pendrive.php", info)
+        ModUpdate.CheckForUpdate(ModUpdate.UPDATE_URL, info)
         Me.Cursor = Cursors.Default
         If String.IsNullOrEmpty(info.Version) Then
             MessageBox.Show(ModLanguage.T("msgUpdateFail"), ModLanguage.T("cmdCheckUpdate"), MessageBoxButtons.OK, MessageBoxIcon.Information)
@@ -378,7 +378,7 @@ Public Class FrmMainMenu
                          ' background check shows nothing. The prompt is marshalled back with
                          ' BeginInvoke, which needs a window handle, hence the IsHandleCreated
                          ' check.
-                         If ModUpdate.CheckForUpdate("https://updates.example/VBNET/PENDRIVE/latest-pendrive.php", info) AndAlso Not String.IsNullOrEmpty(info.Version) Then
+                         If ModUpdate.CheckForUpdate(ModUpdate.UPDATE_URL, info) AndAlso Not String.IsNullOrEmpty(info.Version) Then
                              If Me.IsHandleCreated Then
                                  Me.BeginInvoke(New Action(Sub() Me.ShowUpdatePrompt(info)))
                              End If
