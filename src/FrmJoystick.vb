@@ -9,9 +9,9 @@ Public Class FrmJoystick
     Private WithEvents timerPoll As Timer
     Private WithEvents btnTestAll As CandyButton
     Private lstLog As ListBox
-    Private chk1 As CheckBox
-    Private chk2 As CheckBox
-    Private chk3 As CheckBox
+    Private chkButton3 As CheckBox
+    Private chkButton4 As CheckBox
+    Private chkButton5 As CheckBox
     Private lblXY As Label
     Private lblStatus As Label
 
@@ -45,9 +45,9 @@ Public Class FrmJoystick
         btnTestAll.Left = 240 : btnTestAll.Top = 12 : btnTestAll.Width = 180 : btnTestAll.Height = 36
 
         ' Check indicators (read-only-ish, toggled programmatically)
-        chk1 = New CheckBox With {.Text = "Butang 3", .Left = 12, .Top = 12, .Width = 180}
-        chk2 = New CheckBox With {.Text = "Butang 4", .Left = 12, .Top = 40, .Width = 180}
-        chk3 = New CheckBox With {.Text = "Butang 5", .Left = 12, .Top = 68, .Width = 180}
+        chkButton3 = New CheckBox With {.Text = "Butang 3", .Left = 12, .Top = 12, .Width = 180}
+        chkButton4 = New CheckBox With {.Text = "Butang 4", .Left = 12, .Top = 40, .Width = 180}
+        chkButton5 = New CheckBox With {.Text = "Butang 5", .Left = 12, .Top = 68, .Width = 180}
 
         ' Button press log
         lstLog = New ListBox With {
@@ -69,7 +69,7 @@ Public Class FrmJoystick
         timerPoll = New Timer With {.Interval = 200}
 
         Controls.Add(btnTestAll)
-        Controls.Add(chk1) : Controls.Add(chk2) : Controls.Add(chk3)
+        Controls.Add(chkButton3) : Controls.Add(chkButton4) : Controls.Add(chkButton5)
         Controls.Add(lstLog)
         Controls.Add(lblXY)
         Controls.Add(lblStatus)
@@ -128,9 +128,9 @@ Public Class FrmJoystick
                     Case 2 : MessageBox.Show("Button 2", "Joystick", MessageBoxButtons.OK, MessageBoxIcon.Information)
                     ' Buttons 3 to 5 toggle, so a press after Test All has checked the boxes
                     ' clears them again.
-                    Case 3 : chk1.Checked = Not chk1.Checked
-                    Case 4 : chk2.Checked = Not chk2.Checked
-                    Case 5 : chk3.Checked = Not chk3.Checked
+                    Case 3 : chkButton3.Checked = Not chkButton3.Checked
+                    Case 4 : chkButton4.Checked = Not chkButton4.Checked
+                    Case 5 : chkButton5.Checked = Not chkButton5.Checked
                 End Select
             End If
 
@@ -149,9 +149,9 @@ Public Class FrmJoystick
 
     Private Sub btnTestAll_Click(sender As Object, e As EventArgs) Handles btnTestAll.Click
         ' One-shot indicator light-up for all three checkboxes
-        chk1.Checked = True
-        chk2.Checked = True
-        chk3.Checked = True
+        chkButton3.Checked = True
+        chkButton4.Checked = True
+        chkButton5.Checked = True
         lstLog.Items.Add("Mod Uji Semua Butang diaktifkan pada " & DateTime.Now.ToLongTimeString())
     End Sub
 

@@ -216,11 +216,11 @@ Public Class FrmMainMenu
     Private Sub BuildDisplayButtons()
         Me.pnlDisplays.Controls.Clear()
         Me.displayButtons.Clear()
-        Dim num As Integer = -1
+        Dim lastMonitor As Integer = -1
         Dim iniFile As New IniFile(ModConfig.MonitorFile())
-        ' An unparsable value leaves num at 0 and selects the first display. A stored index at or
-        ' beyond the monitor count selects none.
-        Integer.TryParse(iniFile.Read("Settings", "LastMonitor", "0"), num)
+        ' An unparsable value leaves lastMonitor at 0 and selects the first display. A stored index
+        ' at or beyond the monitor count selects none.
+        Integer.TryParse(iniFile.Read("Settings", "LastMonitor", "0"), lastMonitor)
         For i As Integer = 0 To ModMonitor.MonitorCount - 1
             Dim button As New DisplayButton With {
                 .Width = 106,
@@ -236,7 +236,7 @@ Public Class FrmMainMenu
             ' Tag holds the zero-based monitor index used by the click handler and saved to the
             ' ini file. The caption shows i + 1.
             button.Tag = i
-            button.IsSelected = (i = num)
+            button.IsSelected = (i = lastMonitor)
             AddHandler button.Click, AddressOf Me.DisplayButton_Click
             Me.displayButtons.Add(button)
             Me.pnlDisplays.Controls.Add(button)

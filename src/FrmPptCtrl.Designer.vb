@@ -18,7 +18,7 @@ Partial Class FrmPptCtrl
     Private picPreview As PictureBox
     Private lblStatus As Label
     Private lblTarikh As Label
-    Private lblSlide1 As Label
+    Private lblCurrentSlide As Label
     Private lblSettingSlide As Label
     Private lblAdvanceTime As Label
     Private lblSound As Label

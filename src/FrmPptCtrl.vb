@@ -50,7 +50,7 @@ Public Class FrmPptCtrl
             .BorderStyle = BorderStyle.FixedSingle
         }
 
-        lblSlide1 = New Label() With {
+        lblCurrentSlide = New Label() With {
             .Left = 12, .Top = 236 + TOP_ADJ, .Width = 376, .Height = 22,
             .ForeColor = ModTheme.TextColor,
             .Font = New Font("Segoe UI", 10, FontStyle.Bold)
@@ -144,7 +144,7 @@ Public Class FrmPptCtrl
         btnExit.IconImage = ModTheme.LoadIcon("exit.png")
 
         pnlLeft.Controls.Add(picPreview)
-        pnlLeft.Controls.Add(lblSlide1)
+        pnlLeft.Controls.Add(lblCurrentSlide)
         pnlLeft.Controls.Add(btnOpen)
         pnlLeft.Controls.Add(btnClosePPTX)
         pnlLeft.Controls.Add(btnPrev)
@@ -503,7 +503,7 @@ Public Class FrmPptCtrl
         _notesCache.Clear()
         txtSlideStatus.Clear()
         txtSlideNotes.Clear()
-        lblSlide1.Text = String.Empty
+        lblCurrentSlide.Text = String.Empty
         btnPrev.Text = ModLanguage.T("cmdPrev")
         btnNext.Text = ModLanguage.T("cmdNext")
         If picPreview.Image IsNot Nothing Then
@@ -910,7 +910,7 @@ Public Class FrmPptCtrl
     End Sub
 
     Private Sub UpdateSlideCaptions()
-        lblSlide1.Text = ModLanguage.T("lblCurrentSlide") & " " & currentSlideNumber
+        lblCurrentSlide.Text = ModLanguage.T("lblCurrentSlide") & " " & currentSlideNumber
         btnPrev.Text = ModLanguage.TFormat("cmdPrevBracket", currentSlideNumber)
         btnNext.Text = ModLanguage.TFormat("cmdNextBracket", currentSlideNumber)
     End Sub

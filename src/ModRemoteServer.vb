@@ -143,15 +143,15 @@ Public Module ModRemoteServer
             StopServer()
         End If
 
-        Dim l As New TcpListener(IPAddress.Any, port)
+        Dim listener As New TcpListener(IPAddress.Any, port)
         Try
-            l.Start()
+            listener.Start()
         Catch ex As Exception
             ' A non-empty return is the error text; callers treat an empty string as success.
             Return ex.Message
         End Try
 
-        _listener = l
+        _listener = listener
         _port = port
         _token = tok
         _cancel = New CancellationTokenSource()
@@ -478,7 +478,7 @@ Public Module ModRemoteServer
 
         ' Only the opcode's low four bits are used; FIN and the reserved bits are not checked.
         opcode = CByte(header(0) And &HF)
-        Dim bit As Boolean = (header(1) And &H80) <> 0
+        Dim masked As Boolean = (header(1) And &H80) <> 0
         Dim length As Long = header(1) And &H7F
         ' 126 means a 16-bit big-endian length follows, 127 a 64-bit one; for example bytes 01 2C
         ' give 300.
@@ -496,7 +496,7 @@ Public Module ModRemoteServer
         End If
 
         Dim mask As Byte() = New Byte(3) {}
-        If bit AndAlso Not ReadExactly(stream, mask, 0, 4) Then Return False
+        If masked AndAlso Not ReadExactly(stream, mask, 0, 4) Then Return False
 
         ' Frames over 1 MiB end the session instead of being skipped.
         If length > 1048576 Then Return False ' guard against huge frames
@@ -506,7 +506,7 @@ Public Module ModRemoteServer
             ReDim payload(CInt(length) - 1)
             If Not ReadExactly(stream, payload, 0, CInt(length)) Then Return False
         End If
-        If bit Then
+        If masked Then
             For i As Integer = 0 To payload.Length - 1
                 ' Each byte is XORed with mask byte i Mod 4, so the mask repeats every four bytes.
                 payload(i) = CByte(payload(i) Xor mask(i Mod 4))

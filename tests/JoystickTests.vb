@@ -7,7 +7,7 @@ Public Class JoystickTests
             Using tester As New FrmJoystick(), d As New Dialogs()
                 tester.Show()
                 Dim log As ListBox = Field(Of ListBox)(tester, "lstLog")
-                Dim boxes As CheckBox() = {Field(Of CheckBox)(tester, "chk1"), Field(Of CheckBox)(tester, "chk2"), Field(Of CheckBox)(tester, "chk3")}
+                Dim boxes As CheckBox() = {Field(Of CheckBox)(tester, "chkButton3"), Field(Of CheckBox)(tester, "chkButton4"), Field(Of CheckBox)(tester, "chkButton5")}
                 Joystick("0 0 4")
                 Assert.Empty(log.Items)
                 Joystick("5 7 4")
