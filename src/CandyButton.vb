@@ -25,8 +25,9 @@ Public Class CandyButton
     Public Property VerticalLayout As Boolean = False
 
     Public Sub New()
-        ' UserPaint with AllPaintingInWmPaint routes all drawing through OnPaintBackground and OnPaint.
-        ' Double buffering avoids flicker on hover and press repaints.
+        ' UserPaint with AllPaintingInWmPaint routes all drawing through OnPaintBackground, which
+        ' shows the parent at the corners behind the transparent back colour, and OnPaint. Double
+        ' buffering avoids flicker on hover and press repaints.
         SetStyle(ControlStyles.AllPaintingInWmPaint Or
                  ControlStyles.ResizeRedraw Or
                  ControlStyles.UserPaint Or
@@ -142,14 +143,6 @@ Public Class CandyButton
                 g.DrawString(Text, Font, textBrush, textRectHorizontal, sf)
             End Using
         End Using
-    End Sub
-
-    ''' <summary>
-    ''' The base pass paints what stands behind the transparent back colour, so the corners outside
-    ''' the rounded path show the parent.
-    ''' </summary>
-    Protected Overrides Sub OnPaintBackground(pe As PaintEventArgs)
-        MyBase.OnPaintBackground(pe)
     End Sub
 
     ''' <summary>

@@ -53,7 +53,7 @@ Public Class FrmMainMenu
             .Height = 30,
             .TextAlign = ContentAlignment.MiddleCenter,
             .ForeColor = ModTheme.TextColor,
-            .Font = New Font("Segoe UI", 13.0!, FontStyle.Bold)
+            .Font = New Font("Segoe UI", 13, FontStyle.Bold)
         }
 
         Me.lblSelectDisplay = New Label With {
@@ -197,7 +197,7 @@ Public Class FrmMainMenu
         ' Must produce the same caption format as BuildDisplayButtons, or the captions change
         ' after a language switch.
         For i As Integer = 0 To Me.displayButtons.Count - 1
-            Me.displayButtons.Item(i).Text = ModLanguage.T("displayButton") & " " & (i + 1)
+            Me.displayButtons(i).Text = ModLanguage.T("displayButton") & " " & (i + 1)
         Next i
     End Sub
 
@@ -226,7 +226,7 @@ Public Class FrmMainMenu
                 .Width = 106,
                 .Height = 76,
                 .Margin = New Padding(4),
-                .Font = New Font("Segoe UI", 10.0!, FontStyle.Bold),
+                .Font = New Font("Segoe UI", 10, FontStyle.Bold),
                 .ColorUp = ModTheme.NeutralColor,
                 .ColorHover = ModTheme.NeutralHover,
                 .ColorDown = ModTheme.NeutralDown
@@ -326,13 +326,13 @@ Public Class FrmMainMenu
 
     Private Sub BtnAbout_Click(sender As Object, e As EventArgs)
         Using aboutForm As New FrmAbout
-            Call aboutForm.ShowDialog(Me)
+            aboutForm.ShowDialog(Me)
         End Using
     End Sub
 
     Private Sub BtnRemote_Click(sender As Object, e As EventArgs)
         Using remoteForm As New FrmRemote
-            Call remoteForm.ShowDialog(Me)
+            remoteForm.ShowDialog(Me)
         End Using
     End Sub
 
@@ -390,12 +390,12 @@ Public Class FrmMainMenu
 
     Private Sub ShowUpdatePrompt(info As UpdateInfo)
         Dim notes As String = If(ModLanguage.LangCode = "en", info.NotesEN, info.NotesMS)
-        Dim text As String = ModLanguage.TFormat("msgUpdateAvailable", New Object() {info.Version})
+        Dim message As String = ModLanguage.TFormat("msgUpdateAvailable", info.Version)
         ' The notes section is appended only when notes exist for the current language.
         If notes.Length > 0 Then
-            text &= ControlChars.CrLf & ControlChars.CrLf & ModLanguage.T("lblUpdateNotes") & " " & notes
+            message &= ControlChars.CrLf & ControlChars.CrLf & ModLanguage.T("lblUpdateNotes") & " " & notes
         End If
-        If MessageBox.Show(text, ModLanguage.T("cmdCheckUpdate"), MessageBoxButtons.YesNo, MessageBoxIcon.Question) = DialogResult.Yes Then
+        If MessageBox.Show(message, ModLanguage.T("cmdCheckUpdate"), MessageBoxButtons.YesNo, MessageBoxIcon.Question) = DialogResult.Yes Then
             DownloadAndInstall(info)
         End If
     End Sub

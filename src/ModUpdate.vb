@@ -119,11 +119,10 @@ Public Module ModUpdate
     ''' Kira hash SHA256 suatu fail dan pulang sebagai rentetan huruf kecil.
     ''' </summary>
     Private Function ComputeSha256(path As String) As String
-        Using sha As SHA256 = System.Security.Cryptography.SHA256.Create()
+        Using sha As SHA256 = SHA256.Create()
             Using fs = File.OpenRead(path)
                 Dim hash() As Byte = sha.ComputeHash(fs)
-                Dim sb As StringBuilder
-                sb = New StringBuilder
+                Dim sb As New StringBuilder()
                 For Each b As Byte In hash
                     sb.Append(b.ToString("x2"))
                 Next
