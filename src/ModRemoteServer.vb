@@ -58,10 +58,8 @@ Public Module ModRemoteServer
         Dim ini As New IniFile(Path.Combine(AppPath, "config.ini"))
         ' Only the exact value "1" enables the server.
         enable = ini.Read("Remote", "Enable", "0") = "1"
-        Dim p As Integer = 8181
         ' A value that is not a number keeps the default port.
-        If Not Integer.TryParse(ini.Read("Remote", "Port", "8181"), p) Then p = 8181
-        port = p
+        If Not Integer.TryParse(ini.Read("Remote", "Port", "8181"), port) Then port = 8181
         token = ini.Read("Remote", "Token", "")
     End Sub
 
